@@ -17,7 +17,7 @@ Partial Class streaming_a_Default
     Dim coverimg As String
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        musicInfo.Load(Me.Page.MapPath("\config\music.xml"))
+        musicInfo.Load(Me.Page.MapPath("/config/music.xml"))
         musicList = musicInfo.SelectSingleNode("MusicList")
         musicCount = musicList.SelectNodes("music").Count
     End Sub
