@@ -35,14 +35,12 @@ Partial Class streaming_a_Default
             blockString = "<div class=""item"">" + vbCrLf
             blockString = blockString + "<div class=""item-overlay gd animated fadeInUp wrapper bg-info"">" + vbCrLf
             blockString = blockString + "<p class=""text-white"">" + release + "</p>" + vbCrLf
-            blockString = blockString + "<div class=""center text-center m-t-n""><a href=""#"" target=""_blank""><i class=""icon-control-play i-2x""></i></a></div></div>" + vbCrLf
+            blockString = blockString + "<div class=""center text-center m-t-n""><a href=""" + callString + """ target=""_blank""><i class=""icon-control-play i-2x""></i></a></div></div>" + vbCrLf
             blockString = blockString + "<div class=""bottom gd bg-info wrapper"">" + vbCrLf
-            blockString = blockString + "<div class=""m-t m-b""><a href=""#"" target=""_blank"" class=""b-b b-info h4 text-u-c text-lt font-bold"">" + cdName + "</a></div>" + vbCrLf
+            blockString = blockString + "<div class=""m-t m-b""><a href=""" + callString + """ target=""_blank"" class=""b-b b-info h4 text-u-c text-lt font-bold"">" + cdName + "</a></div>" + vbCrLf
             blockString = blockString + "<p class=""hidden-xs"">" + shortString(desc) + "</p></div>" + vbCrLf
-            blockString = blockString + "<a href=""#"" target=""_blank""><img src=""../../access_res_music/" + path.Replace("\", "/") + "/" + coverimg + """ alt="""" class=""img-full""></a></div>" + vbCrLf
-            ' Every "#" in the block becomes the play link, including any "#" in the release,
-            ' title, description or path text.
-            Response.Write(blockString.Replace("#", callString))
+            blockString = blockString + "<a href=""" + callString + """ target=""_blank""><img src=""../../access_res_music/" + path.Replace("\", "/") + "/" + coverimg + """ alt="""" class=""img-full""></a></div>" + vbCrLf
+            Response.Write(blockString)
         Next
     End Sub
 

@@ -57,7 +57,7 @@ Public Class PageTests
 
     <Fact>
     Public Sub AlbumListWritesABlockPerAlbum()
-        Dim page = server.Page(Album(0, "abcdefghijklmnopqrstuvwxyz0123"), Album(1))
+        Dim page = server.Page(Album(0, "Top #1 of the year, remastered"), Album(1))
         Assert.Equal(HttpStatusCode.OK, page.Status)
         Dim blocks = page.Body.Split("<div class=""item"">").Skip(1).ToArray()
         Assert.Equal(2, blocks.Length)
@@ -67,7 +67,7 @@ Public Class PageTests
             Assert.Equal(3, blocks(i).Split("""play.aspx?playlist=" & i & """").Length - 1)
             Assert.Contains("""../../access_res_music/dir/sub" & i & "/art/c.jpg""", blocks(i))
         Next
-        Assert.Contains(">abcdefghijklmnopqrstuvwxy ...</p>", blocks(0))
+        Assert.Contains(">Top #1 of the year, remas ...</p>", blocks(0))
         Assert.Contains(">short</p>", blocks(1))
     End Sub
 
